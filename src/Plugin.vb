@@ -199,12 +199,12 @@ Public Class Plugin
         Dim intEndPos As Integer
 
         intStartPos = strFullText.ToLower().IndexOf("<" & strTag.ToLower() & ">")
-        If intStartPos = -1 Then Return ""
+        If intStartPos = -1 Then Return 0
 
         intStartPos += strTag.Length + 2
 
         intEndPos = strFullText.ToLower().IndexOf("</" & strTag.ToLower() & ">", intStartPos)
-        If intEndPos = -1 Then Return ""
+        If intEndPos = -1 Then Return 0
 
         ' Each "-" becomes "0", so a dash placeholder in the log reads as 0.
         str = strFullText.Substring(intStartPos, intEndPos - intStartPos).Replace("-", "0")
@@ -223,12 +223,12 @@ Public Class Plugin
         Dim intEndPos As Integer
 
         intStartPos = strFullText.ToLower().IndexOf("<" & strTag.ToLower() & ">")
-        If intStartPos = -1 Then Return ""
+        If intStartPos = -1 Then Return 0
 
         intStartPos += strTag.Length + 2
 
         intEndPos = strFullText.ToLower().IndexOf("</" & strTag.ToLower() & ">", intStartPos)
-        If intEndPos = -1 Then Return ""
+        If intEndPos = -1 Then Return 0
 
         ' Both separators are stripped and the remaining digits are scaled back, for example
         ' "25,34" with two decimals becomes 2534 / 100 = 25.34. The logged value must therefore
