@@ -124,10 +124,10 @@ Public Class Plugin
         End If
 
         Dim fsLogFile As FileStream = New IO.FileStream(strLogPath, FileMode.Open, FileAccess.Read)
-        Dim sr As StreamReader = New StreamReader(fsLogFile)
         ' The whole file is read on each tick, and every tag below is searched in this one string.
-        strFullText = sr.ReadToEnd
-        sr.Close()
+        Using sr As StreamReader = New StreamReader(fsLogFile)
+            strFullText = sr.ReadToEnd
+        End Using
 
         ' A missing date or time tag leaves an empty piece on its side of the space.
         ds.SetValue("AquaReader.LastUpdate", readValue(strFullText, "date") & " " & readValue(strFullText, "time"))
