@@ -123,7 +123,7 @@ Public Class Plugin
             Exit Sub
         End If
 
-        Dim fsLogFile As FileStream = New IO.FileStream(strLogPath, FileMode.Open, FileAccess.Read)
+        Dim fsLogFile As FileStream = New FileStream(strLogPath, FileMode.Open, FileAccess.Read)
         ' The whole file is read on each tick, and every tag below is searched in this one string.
         Using sr As StreamReader = New StreamReader(fsLogFile)
             strFullText = sr.ReadToEnd
